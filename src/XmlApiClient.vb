@@ -354,10 +354,10 @@ Friend Class XmlApiClient
                             End If
                             pos = FindSubstring(m_ClientData.workingBuffer, emptyTagEnd, m_ClientData.startIndex, lastIndex - m_ClientData.startIndex)
                             pos = pos - m_ClientData.startIndex
-                            ' A self-closing "/>" ends the message only when no further "<"
-                            ' follows the name, that is, when the root element itself is empty
-                            ' rather than some child inside it.
-                            If pos >= 0 AndAlso FindSubstring(m_ClientData.workingBuffer, tagStart, m_ClientData.startIndex, lastIndex - m_ClientData.startIndex) < 0 Then
+                            ' A self-closing "/>" ends the message only when no "<" stands
+                            ' between the name and it, that is, when the root element itself is
+                            ' empty rather than some child inside it.
+                            If pos >= 0 AndAlso FindSubstring(m_ClientData.workingBuffer, tagStart, m_ClientData.startIndex, pos) < 0 Then
                                 ReDim emptyMsg(m_ClientData.startIndex + pos + emptyTagEnd.Length - 1)
                                 Array.Copy(m_ClientData.workingBuffer, 0, emptyMsg, 0, emptyMsg.Length)
                                 m_ClientData.messageBuffer = emptyMsg
@@ -763,6 +763,11 @@ Friend Class XmlApiClient
         Try
             Dim socketData As SocketPacket = CType(asyn.AsyncState, SocketPacket)
             Dim iRx As Integer = socketData.thisSocket.EndReceive(asyn)
+            ' No bytes means the server closed the connection.
+            If iRx = 0 Then
+                RaiseEvent ErrorEvent(ERRORS.SERVER_SOCKET_ERROR)
+                Exit Sub
+            End If
             Dim newArray As Byte()
             ' ReDim gives iRx + 1 bytes, so every chunk carries one trailing zero byte. The
             ' working buffer therefore always ends in exactly one padding byte, and
