@@ -1099,6 +1099,7 @@ Public Class DSApi
             AddHandler m_client.LogEvent, AddressOf Client_Log
             AddHandler m_client.MakeCallResponse, AddressOf Client_MakeCallResponse
             AddHandler m_client.MonitorStartResponse, AddressOf Client_MonitorStartResponse
+            AddHandler m_client.MonitorStatus, AddressOf Client_MonitorStatus
             AddHandler m_client.NetworkReachedEvent, AddressOf Client_NetworkReachedEvent
             AddHandler m_client.OriginatedEvent, AddressOf Client_OriginatedEvent
             AddHandler m_client.RetrieveCallResponse, AddressOf Client_RetrieveCallResponse
