@@ -715,9 +715,8 @@ Public Class DSApi
 
 
     ''' <summary>
-    ''' m_connected is False here, just as in Client_Disconnected and Client_Shutdown. A listener
-    ''' must therefore look at m_monitorId to tell a started monitor from a lost connection. Only
-    ''' this handler sets m_crossRef, so the disconnect and shutdown events carry the last cross
+    ''' m_connected is True here and False in Client_Disconnected and Client_Shutdown. Only this
+    ''' handler sets m_crossRef, so the disconnect and shutdown events carry the last cross
     ''' reference.
     ''' </summary>
     Private Sub Client_MonitorStartResponse(ByVal msg As MonitorStartResponse)
@@ -729,7 +728,7 @@ Public Class DSApi
             m_monStatus = MONITOR_STATUS.ONHOOK
             m_crossRef = msg.monitorCrossRefID
             Dim args As New ConnectionStateArgs
-            args.m_connected = False
+            args.m_connected = True
             args.m_monitorId = m_crossRef
 
             RaiseEvent OnConnectionStateChanged(args)

@@ -47,8 +47,8 @@ Friend Class XmlApiClient
         Init(server, port)
     End Sub
     ''' <summary>
-    ''' Every failure, including name resolution and connect errors, is swallowed. Connected is
-    ''' left False and no event is raised.
+    ''' Every failure, including name resolution and connect errors, is swallowed and the socket
+    ''' closed. Connected is left False and no event is raised.
     ''' </summary>
     Private Sub Init(ByVal server As String, ByVal port As Integer)
         Try
@@ -62,8 +62,8 @@ Friend Class XmlApiClient
                 'maybe host name, resolve
                 Dim he As IPHostEntry = Dns.GetHostEntry(server)
                 If he.AddressList.Length > 0 Then
-                    ' Only the first resolved address is tried.
-                    server_ip = he.AddressList(0)
+                    ' Only the first resolved IPv4 address is tried.
+                    server_ip = Array.Find(he.AddressList, Function(a) a.AddressFamily = AddressFamily.InterNetwork)
                 End If
             End If
             endpoint = New IPEndPoint(server_ip, port)
@@ -76,6 +76,11 @@ Friend Class XmlApiClient
                 WaitForData()
             End If
         Catch ex As Exception
+            ' The socket is closed and cleared, so Shutdown has no writer or stream to close.
+            If m_ClientData IsNot Nothing Then
+                m_ClientData.workerSocket.Close()
+                m_ClientData.workerSocket = Nothing
+            End If
         End Try
     End Sub
     ''' <summary>
@@ -273,7 +278,9 @@ Friend Class XmlApiClient
                                 m_ClientData.parseState = PARSE_STATES.WAIT_FOR_START_OF_CLASS
                                 If lastIndex <= m_ClientData.startIndex Then Exit Do
                             ElseIf pos > 0 Then
-                                Array.Resize(tmpBuffer, lastIndex)
+                                ' The buffer keeps one padding byte: the copy stops before
+                                ' it and the zero byte left at the end stands in for it.
+                                Array.Resize(tmpBuffer, lastIndex - pos + 1)
                                 Array.Copy(m_ClientData.workingBuffer, pos, tmpBuffer, 0, lastIndex - pos)
                                 m_ClientData.workingBuffer = CType(tmpBuffer.Clone, Byte())
                                 m_ClientData.Reset()
@@ -826,8 +833,7 @@ Friend Class XmlApiClient
             If Not shuttingDown Then
                 shuttingDown = True
                 If m_ClientData.workerSocket IsNot Nothing Then
-                    m_ClientData.workerSocket.LingerState.LingerTime = 1000
-                    m_ClientData.workerSocket.LingerState.Enabled = True
+                    m_ClientData.workerSocket.LingerState = New LingerOption(True, 1000)
                     ' Writer, then stream, then socket are closed, outermost first, since each
                     ' wraps the next.
                     m_streamWriter.Close()

@@ -11,6 +11,7 @@ Public Class ConnectionTests
             Assert.True(s.Api.IsConnected)
             Assert.IsType(Of MonitorStart)(s.NextRequest(Of Object))
             Assert.Equal("1", s.Monitor.m_monitorId)
+            Assert.True(s.Monitor.m_connected)
             Assert.True(s.Logged("Monitor Start succeeded"))
             Dim log As String = File.ReadAllText(Path.Combine(IniFolder, "logfiles", "PluginLog.txt"))
             Assert.Contains("CrmPlugin.DSApi created", log)

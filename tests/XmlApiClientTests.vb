@@ -45,6 +45,14 @@ Public Class XmlApiClientTests
             peer.Write(split, 60, split.Length - 60)
             Assert.Equal("8", CType(Take(received), HeldEvent).heldConnection.callID)
 
+            ' A line break before a message that comes in two receives.
+            Dim broken As New List(Of Byte)({13, 10})
+            broken.AddRange(split)
+            peer.Write(broken.ToArray, 0, 62)
+            Threading.Thread.Sleep(300)
+            peer.Write(split, 60, split.Length - 60)
+            Assert.Equal("8", CType(Take(received), HeldEvent).heldConnection.callID)
+
             ' Two messages, the first an empty root element, in one receive.
             Dim both As New List(Of Byte)(CallServer.Server.Serialize(New AnswerCallResponse))
             both.AddRange(CallServer.Server.Serialize(status))
@@ -56,6 +64,20 @@ Public Class XmlApiClientTests
             peer.Close()
             listener.Stop()
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub ShutdownAfterAFailedConnectIsReported()
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim port As Integer = CType(listener.LocalEndpoint, IPEndPoint).Port
+        listener.Stop()
+        Dim client As New XmlApiClient(port)
+        Dim shut As New Threading.ManualResetEventSlim
+        AddHandler client.ShutdownEvent, Sub() shut.Set()
+        Assert.False(client.Connected)
+        client.Shutdown()
+        Assert.True(shut.Wait(5000), "no ShutdownEvent came")
     End Sub
 
     Private Shared Function Take(ByVal received As BlockingCollection(Of Object)) As Object
