@@ -617,11 +617,11 @@ Public Class DSApi
             s.AppendLine("   failingDevice.deviceIdentifier = " & msg.failingDevice.deviceIdentifier)
             s.AppendLine("   callingDevice.deviceIdentifier = " & msg.callingDevice.deviceIdentifier)
             s.AppendLine("   calledDevice.deviceIdentifier = " & msg.calledDevice.deviceIdentifier)
-            Dim cdName As String = msg.lastRedirectionDevice.ItemElementType.ToString
+            Dim lastRedirection As String = msg.lastRedirectionDevice.ItemElementType.ToString
             If msg.lastRedirectionDevice.ItemElementType = LAST_REDIRECTION_DEVICE.numberDialed Then
-                cdName = cdName & ": " & CStr(msg.lastRedirectionDevice.Item)
+                lastRedirection = lastRedirection & ": " & CStr(msg.lastRedirectionDevice.Item)
             End If
-            s.AppendLine("   lastRedirectionDevice = " & cdName)
+            s.AppendLine("   lastRedirectionDevice = " & lastRedirection)
             s.AppendLine("   localConnectionInfo = " & msg.localConnectionInfo.ToString)
             s.AppendLine("   cause = " & msg.cause.ToString)
             s.AppendLine("   networkCallingDevice.deviceIdentifier = " & msg.networkCallingDevice.deviceIdentifier)
