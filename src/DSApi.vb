@@ -619,7 +619,7 @@ Public Class DSApi
             s.AppendLine("   calledDevice.deviceIdentifier = " & msg.calledDevice.deviceIdentifier)
             Dim lastRedirection As String = msg.lastRedirectionDevice.ItemElementType.ToString
             If msg.lastRedirectionDevice.ItemElementType = LAST_REDIRECTION_DEVICE.numberDialed Then
-                lastRedirection = lastRedirection & ": " & CStr(msg.lastRedirectionDevice.Item)
+                lastRedirection = lastRedirection & ": " & msg.lastRedirectionDevice.Item
             End If
             s.AppendLine("   lastRedirectionDevice = " & lastRedirection)
             s.AppendLine("   localConnectionInfo = " & msg.localConnectionInfo.ToString)
